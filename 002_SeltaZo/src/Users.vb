@@ -36,15 +36,6 @@ Public Class Users
         Return ADT(Of UsersListItem).List(v, "CN")
     End Function
 
-    ''' <summary>
-    ''' Escapes the filter metacharacters so a value cannot change the structure of the filter.
-    ''' </summary>
-    Private Function EscapeLdapFilter(ByVal Value As String) As String
-        ' The backslash is replaced first so that the escapes added afterwards are not escaped
-        ' again. For example, "a(b)" becomes "a\28b\29".
-        Return Value.Replace("\", "\5c").Replace("*", "\2a").Replace("(", "\28").Replace(")", "\29").Replace(ChrW(0), "\00")
-    End Function
-
     Public Function List(ByVal Value As String, ByVal Sort As String) As List(Of UsersListItem)
         Dim l As New List(Of UsersListItem)
         l = ADT(Of UsersListItem).List(Value, Sort)

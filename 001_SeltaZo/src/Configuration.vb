@@ -1,9 +1,9 @@
 ''' <summary>
-''' Reads the settings from SeltaZo.xml beside the program, on every call.
+''' Reads the settings from SeltaZo.xml, which ships beside the library, on every call.
 ''' </summary>
 Public Class Configuration
     Public Function Load() As SettingItems
-        Dim File As String = IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "SeltaZo.xml")
+        Dim File As String = IO.Path.Combine(IO.Path.GetDirectoryName(GetType(Configuration).Assembly.Location), "SeltaZo.xml")
         Using Reader As New IO.StreamReader(File)
             Return CType(New Xml.Serialization.XmlSerializer(GetType(SettingItems)).Deserialize(Reader), SettingItems)
         End Using

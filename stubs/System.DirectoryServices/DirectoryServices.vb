@@ -5,6 +5,17 @@
 Imports Novell.Directory.Ldap
 Imports Novell.Directory.Ldap.Controls
 
+Friend Module Bytes
+    ''' <summary>
+    ''' Copies Novell's SByte() values to the Byte() that callers expect, and back.
+    ''' </summary>
+    Friend Function Recast(Of T)(ByVal Source As Array) As T()
+        Dim Target(Buffer.ByteLength(Source) - 1) As T
+        Buffer.BlockCopy(Source, 0, Target, 0, Target.Length)
+        Return Target
+    End Function
+End Module
+
 Public Enum SearchScope
     Base
     OneLevel
@@ -40,6 +51,7 @@ Public Class DirectoryEntry
     Private Loaded As PropertyCollection
     Private NewClass As String
     Friend ReadOnly Changes As New List(Of LdapModification)
+    Private Shared ReadOnly Connections As New Dictionary(Of String, LdapConnection)
 
     Public Sub New(ByVal Path As String, ByVal Username As String, ByVal Password As String)
         Me.Path = Path
@@ -67,14 +79,9 @@ Public Class DirectoryEntry
     Public ReadOnly Property Properties As PropertyCollection
         Get
             If IsNothing(Loaded) Then
-                Dim Connection As LdapConnection = Connect()
-                Try
-                    Dim Entry As LdapEntry = Connection.Read(DN)
-                    DN = Entry.DN
-                    Loaded = New PropertyCollection(Me, Connection, Entry)
-                Finally
-                    Connection.Disconnect()
-                End Try
+                Dim Entry As LdapEntry = Connect().Read(DN)
+                DN = Entry.DN
+                Loaded = New PropertyCollection(Me, Connect(), Entry)
             End If
             Return Loaded
         End Get
@@ -86,12 +93,22 @@ Public Class DirectoryEntry
         End Get
     End Property
 
+    ''' <summary>
+    ''' One bound connection for each server and credentials, kept for the process: Novell's
+    ''' Disconnect races with its own reader thread.
+    ''' </summary>
     Friend Function Connect() As LdapConnection
-        Dim Parts() As String = Server.Split(":"c)
-        Dim Connection As New LdapConnection
-        Connection.Connect(Parts(0), If(Parts.Length > 1, CInt(Parts(1)), LdapConnection.DEFAULT_PORT))
-        Connection.Bind(LdapConnection.Ldap_V3, Username, Password)
-        Return Connection
+        Dim Key As String = Server & vbNullChar & Username & vbNullChar & Password
+        SyncLock Connections
+            If Not Connections.ContainsKey(Key) OrElse Not Connections(Key).Connected Then
+                Dim Parts() As String = Server.Split(":"c)
+                Dim Connection As New LdapConnection
+                Connection.Connect(Parts(0), If(Parts.Length > 1, CInt(Parts(1)), LdapConnection.DEFAULT_PORT))
+                Connection.Bind(LdapConnection.Ldap_V3, Username, Password)
+                Connections(Key) = Connection
+            End If
+            Return Connections(Key)
+        End SyncLock
     End Function
 
     Friend Function NewChild(ByVal Name As String, ByVal SchemaClassName As String) As DirectoryEntry
@@ -104,7 +121,7 @@ Public Class DirectoryEntry
     Friend Sub Change(ByVal Operation As Integer, ByVal Name As String, ByVal Value As Object)
         Dim Attribute As New LdapAttribute(Name)
         If TypeOf Value Is Byte() Then
-            Attribute.addValue(DirectCast(Value, SByte()))
+            Attribute.addValue(Recast(Of SByte)(Value))
         ElseIf Not IsNothing(Value) Then
             Attribute.addValue(CStr(Value))
         End If
@@ -116,24 +133,19 @@ Public Class DirectoryEntry
     ''' existing one. The attributes are read again on their next use.
     ''' </summary>
     Public Sub CommitChanges()
-        Dim Connection As LdapConnection = Connect()
-        Try
-            If Not IsNothing(NewClass) Then
-                Dim Attributes As New LdapAttributeSet
-                Attributes.Add(New LdapAttribute("objectClass", NewClass))
-                For Each Modification As LdapModification In Changes
-                    Attributes.Add(Modification.Attribute)
-                Next
-                Connection.Add(New LdapEntry(DN, Attributes))
-                NewClass = Nothing
-            ElseIf Changes.Count > 0 Then
-                Connection.Modify(DN, Changes.ToArray)
-            End If
-            Changes.Clear()
-            Loaded = Nothing
-        Finally
-            Connection.Disconnect()
-        End Try
+        If Not IsNothing(NewClass) Then
+            Dim Attributes As New LdapAttributeSet
+            Attributes.Add(New LdapAttribute("objectClass", NewClass))
+            For Each Modification As LdapModification In Changes
+                Attributes.Add(Modification.Attribute)
+            Next
+            Connect().Add(New LdapEntry(DN, Attributes))
+            NewClass = Nothing
+        ElseIf Changes.Count > 0 Then
+            Connect().Modify(DN, Changes.ToArray)
+        End If
+        Changes.Clear()
+        Loaded = Nothing
     End Sub
 
     Public Sub InvokeSet(ByVal PropertyName As String, ByVal ParamArray Args() As Object)
@@ -154,14 +166,9 @@ Public Class DirectoryEntry
     ''' Deletes the object and everything below it, through the tree delete control.
     ''' </summary>
     Public Sub DeleteTree()
-        Dim Connection As LdapConnection = Connect()
-        Try
-            Dim Constraints As New LdapConstraints
-            Constraints.setControls(New LdapControl("1.2.840.113556.1.4.805", True, Nothing))
-            Connection.Delete(DN, Constraints)
-        Finally
-            Connection.Disconnect()
-        End Try
+        Dim Constraints As New LdapConstraints
+        Constraints.setControls(New LdapControl("1.2.840.113556.1.4.805", True, Nothing))
+        Connect().Delete(DN, Constraints)
     End Sub
 End Class
 
@@ -232,7 +239,7 @@ Public Class PropertyCollection
                 Case "1.3.6.1.4.1.1466.115.121.1.7"
                     Items.Add(Attribute.StringValueArray(i) = "TRUE")
                 Case "1.3.6.1.4.1.1466.115.121.1.40", "1.2.840.113556.1.4.907"
-                    Items.Add(DirectCast(CObj(Attribute.ByteValueArray(i)), Byte()))
+                    Items.Add(Recast(Of Byte)(Attribute.ByteValueArray(i)))
                 Case Else
                     Items.Add(Attribute.StringValueArray(i))
             End Select
@@ -320,27 +327,23 @@ Public Class DirectorySearcher
     Private Function Find(ByVal Limit As Integer) As SearchResultCollection
         Dim Results As New SearchResultCollection
         Dim Connection As LdapConnection = SearchRoot.Connect()
-        Try
-            Dim Constraints As New LdapSearchConstraints
-            Constraints.MaxResults = Limit
-            If Not IsNothing(Sort) Then
-                Constraints.setControls(New LdapSortControl(New LdapSortKey(Sort.PropertyName, Sort.Direction = SortDirection.Descending), True))
-            End If
-            ' Windows' LDAP client takes a bare item after "!", as in (!manager=*), which
-            ' Novell's parser refuses: it gets its own parentheses.
-            Dim Query As String = Text.RegularExpressions.Regex.Replace(Filter, "\(!([^()]+)\)", "(!($1))")
-            Dim Found As LdapSearchResults = Connection.Search(SearchRoot.DN, SearchScope, Query, Nothing, False, Constraints)
-            While Found.hasMore
-                Try
-                    Results.Add(New SearchResult(SearchRoot, Connection, Found.next))
-                Catch Ex As LdapReferralException
-                Catch Ex As LdapException When Ex.ResultCode = LdapException.SIZE_LIMIT_EXCEEDED
-                    Exit While
-                End Try
-            End While
-        Finally
-            Connection.Disconnect()
-        End Try
+        Dim Constraints As New LdapSearchConstraints
+        Constraints.MaxResults = Limit
+        If Not IsNothing(Sort) Then
+            Constraints.setControls(New LdapSortControl(New LdapSortKey(Sort.PropertyName, Sort.Direction = SortDirection.Descending), True))
+        End If
+        ' Windows' LDAP client takes a bare item after "!", as in (!manager=*), which Novell's
+        ' parser refuses: it gets its own parentheses.
+        Dim Query As String = Text.RegularExpressions.Regex.Replace(Filter, "\(!([^()]+)\)", "(!($1))")
+        Dim Found As LdapSearchResults = Connection.Search(SearchRoot.DN, SearchScope, Query, Nothing, False, Constraints)
+        While Found.hasMore
+            Try
+                Results.Add(New SearchResult(SearchRoot, Connection, Found.next))
+            Catch Ex As LdapReferralException
+            Catch Ex As LdapException When Ex.ResultCode = LdapException.SIZE_LIMIT_EXCEEDED
+                Exit While
+            End Try
+        End While
         Return Results
     End Function
 End Class

@@ -336,14 +336,14 @@ Public Class DirectorySearcher
         ' parser refuses: it gets its own parentheses.
         Dim Query As String = Text.RegularExpressions.Regex.Replace(Filter, "\(!([^()]+)\)", "(!($1))")
         Dim Found As LdapSearchResults = Connection.Search(SearchRoot.DN, SearchScope, Query, Nothing, False, Constraints)
-        While Found.hasMore
+        ' The limit is kept here as well, since Samba's server ignores it.
+        While Found.hasMore AndAlso (Limit = 0 OrElse Results.Count < Limit)
             Try
                 Results.Add(New SearchResult(SearchRoot, Connection, Found.next))
             Catch Ex As LdapReferralException
-            Catch Ex As LdapException When Ex.ResultCode = LdapException.SIZE_LIMIT_EXCEEDED
-                Exit While
             End Try
         End While
+        Connection.Abandon(Found)
         Return Results
     End Function
 End Class

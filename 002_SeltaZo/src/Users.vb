@@ -169,7 +169,7 @@ Public Class Users
 
     Public Function Create(ByVal Path As String, ByVal User As UserProperties, ByVal UserPassword As String) As CreateUserErrors
         Try
-            If Not AD.IsExists(User.Name, "user", "samAccountName") Then
+            If Not AD.IsExists(User.AccountName, "user", "samAccountName") Then
                 Dim sPath As String = AD.CreateObject(Path, User.Name, "user")
                 AD.InvokeSet(sPath, "samAccountName", User.AccountName)
                 Try

@@ -50,7 +50,7 @@ Public Class DirectoryEntry
     Friend DN As String
     Private Loaded As PropertyCollection
     Private NewClass As String
-    Friend ReadOnly Changes As New List(Of LdapModification)
+    Private ReadOnly Changes As New List(Of LdapModification)
     Private Shared ReadOnly Connections As New Dictionary(Of String, LdapConnection)
 
     Public Sub New(ByVal Path As String, ByVal Username As String, ByVal Password As String)
@@ -79,9 +79,10 @@ Public Class DirectoryEntry
     Public ReadOnly Property Properties As PropertyCollection
         Get
             If IsNothing(Loaded) Then
-                Dim Entry As LdapEntry = Connect().Read(DN)
+                Dim Connection As LdapConnection = Connect()
+                Dim Entry As LdapEntry = Connection.Read(DN)
                 DN = Entry.DN
-                Loaded = New PropertyCollection(Me, Connect(), Entry)
+                Loaded = New PropertyCollection(Me, Connection, Entry)
             End If
             Return Loaded
         End Get

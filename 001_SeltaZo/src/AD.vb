@@ -6,7 +6,8 @@ Imports System.DirectoryServices
 ''' </summary>
 Public Module AD
     Public Function GetDirectoryEntry() As DirectoryEntry
-        Return GetDirectoryEntry(New Configuration().Load().Root)
+        Dim Settings As SettingItems = New Configuration().Load()
+        Return New DirectoryEntry(Settings.Root, Settings.UserName, Settings.Password)
     End Function
 
     Public Function GetDirectoryEntry(ByVal Path As String) As DirectoryEntry

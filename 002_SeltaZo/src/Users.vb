@@ -29,7 +29,7 @@ Public Class Users
         Dim v As String = String.Empty
         ' An empty manager selects users whose manager attribute is not set at all.
         If Manager = "" Then
-            v = "(&(objectCategory=user)(objectClass=user)(!manager=*))"
+            v = "(&(objectCategory=user)(objectClass=user)(!(manager=*)))"
         Else
             v = "(&(objectCategory=user)(objectClass=user)(manager=" & EscapeLdapFilter(Manager.Replace("LDAP://", "")) & "))"
         End If

@@ -333,10 +333,7 @@ Public Class DirectorySearcher
         If Not IsNothing(Sort) Then
             Constraints.setControls(New LdapSortControl(New LdapSortKey(Sort.PropertyName, Sort.Direction = SortDirection.Descending), True))
         End If
-        ' Windows' LDAP client takes a bare item after "!", as in (!manager=*), which Novell's
-        ' parser refuses: it gets its own parentheses.
-        Dim Query As String = Text.RegularExpressions.Regex.Replace(Filter, "\(!([^()]+)\)", "(!($1))")
-        Dim Found As LdapSearchResults = Connection.Search(SearchRoot.DN, SearchScope, Query, Nothing, False, Constraints)
+        Dim Found As LdapSearchResults = Connection.Search(SearchRoot.DN, SearchScope, Filter, Nothing, False, Constraints)
         ' The limit is kept here as well, since Samba's server ignores it.
         While Found.hasMore AndAlso (Limit = 0 OrElse Results.Count < Limit)
             Try

@@ -73,12 +73,17 @@ Public Class ADT(Of T As New)
                     ' The tag name is compared in lower case. "Guid" and "Path" come from the
                     ' entry itself, not from an attribute, so any casing works.
                     Select Case ADAttributeName.ToLower
+                        Case ""
+                            ' Untagged properties are skipped, as in GetProperties.
                         Case "guid"
                             ADAProperty.SetValue(Item, ADObject.GetDirectoryEntry.Guid.ToString, Nothing)
                         Case "path"
                             ADAProperty.SetValue(Item, ADObject.GetDirectoryEntry.Path.ToString, Nothing)
                         Case Else
-                            ADAProperty.SetValue(Item, AD.GetProperty(ADObject, ADAttributeName), Nothing)
+                            Dim PropertyValue As Object = AD.GetProperty(ADObject, ADAttributeName)
+                            ' A single string for a List(Of String) property is wrapped, as in GetProperties.
+                            If TypeOf PropertyValue Is String AndAlso ADAProperty.PropertyType.ToString = "System.Collections.Generic.List`1[System.String]" Then PropertyValue = New List(Of String) From {CStr(PropertyValue)}
+                            ADAProperty.SetValue(Item, PropertyValue, Nothing)
                     End Select
                 Next
 
@@ -124,12 +129,17 @@ Public Class ADT(Of T As New)
                     Next
 
                     Select Case ADAttributeName.ToLower
+                        Case ""
+                            ' Untagged properties are skipped, as in GetProperties.
                         Case "guid"
                             ADAProperty.SetValue(Item, ADObject.GetDirectoryEntry.Guid.ToString, Nothing)
                         Case "path"
                             ADAProperty.SetValue(Item, ADObject.GetDirectoryEntry.Path.ToString, Nothing)
                         Case Else
-                            ADAProperty.SetValue(Item, AD.GetProperty(ADObject, ADAttributeName), Nothing)
+                            Dim PropertyValue As Object = AD.GetProperty(ADObject, ADAttributeName)
+                            ' A single string for a List(Of String) property is wrapped, as in GetProperties.
+                            If TypeOf PropertyValue Is String AndAlso ADAProperty.PropertyType.ToString = "System.Collections.Generic.List`1[System.String]" Then PropertyValue = New List(Of String) From {CStr(PropertyValue)}
+                            ADAProperty.SetValue(Item, PropertyValue, Nothing)
                     End Select
                 Next
 
@@ -249,12 +259,17 @@ Public Class ADT(Of T As New)
                     Next
 
                     Select Case ADAttributeName.ToLower
+                        Case ""
+                            ' Untagged properties are skipped, as in GetProperties.
                         Case "guid"
                             ADAProperty.SetValue(Item, ADObject.GetDirectoryEntry.Guid.ToString, Nothing)
                         Case "path"
                             ADAProperty.SetValue(Item, ADObject.GetDirectoryEntry.Path.ToString, Nothing)
                         Case Else
-                            ADAProperty.SetValue(Item, AD.GetProperty(ADObject, ADAttributeName), Nothing)
+                            Dim PropertyValue As Object = AD.GetProperty(ADObject, ADAttributeName)
+                            ' A single string for a List(Of String) property is wrapped, as in GetProperties.
+                            If TypeOf PropertyValue Is String AndAlso ADAProperty.PropertyType.ToString = "System.Collections.Generic.List`1[System.String]" Then PropertyValue = New List(Of String) From {CStr(PropertyValue)}
+                            ADAProperty.SetValue(Item, PropertyValue, Nothing)
                     End Select
                 Next
 

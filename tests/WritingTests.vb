@@ -28,6 +28,10 @@ Public Class WritingTests
 
         User.Name = Fixture.Tag & "Another CN"
         Assert.Equal(Users.CreateUserErrors.UserExists, Users.Create(Fixture.Path, User, "Secret#1234"))
+        Dim Group As String = DirectoryFixture.Add(Fixture.Path, "CN=" & Fixture.Tag & "Taken", "group")
+        AD.InvokeSet(AD.GetDirectoryEntry(Group).Guid.ToString, "sAMAccountName", Fixture.Tag & "Taken")
+        User.AccountName = Fixture.Tag & "Taken"
+        Assert.Equal(Users.CreateUserErrors.UserExists, Users.Create(Fixture.Path, User, "Secret#1234"))
         User.AccountName = Fixture.Tag & "Short"
         Assert.Equal(Users.CreateUserErrors.PasswordBad, Users.Create(Fixture.Path, User, "a"))
         Assert.Equal(0L, ADT(Of UsersListItem).Count("(cn=" & Fixture.Tag & "Another CN)"))

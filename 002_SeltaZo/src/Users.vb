@@ -169,7 +169,8 @@ Public Class Users
 
     Public Function Create(ByVal Path As String, ByVal User As UserProperties, ByVal UserPassword As String) As CreateUserErrors
         Try
-            If Not AD.IsExists(User.AccountName, "user", "samAccountName") Then
+            ' An account name is unique among all objects, groups included, so any class counts.
+            If Not AD.IsExists(User.AccountName, "*", "samAccountName") Then
                 Dim sPath As String = AD.CreateObject(Path, User.Name, "user")
                 AD.InvokeSet(sPath, "samAccountName", User.AccountName)
                 Try

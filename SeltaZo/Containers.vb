@@ -7,20 +7,18 @@ Imports System.DirectoryServices
 Public Class Containers
 
     ''' <summary>
-    ''' Nothing as the path makes List2 start from the default directory entry.
+    ''' Nothing as the path makes ListCategory start from the default directory entry.
     ''' </summary>
     Public Function List() As List(Of ContainersListItem)
         Return List(Nothing)
     End Function
 
     Public Function List(ByVal Path As String) As List(Of ContainersListItem)
-        Dim Items As New List(Of ContainersListItem)
-
         ' Each category is fetched and sorted on its own, so the merged list is sorted again
         ' below.
-        Items = List2(Path, "container")
-        Items.AddRange(List2(Path, "builtinDomain"))
-        Items.AddRange(List2(Path, "organizationalUnit"))
+        Dim Items As List(Of ContainersListItem) = ListCategory(Path, "container")
+        Items.AddRange(ListCategory(Path, "builtinDomain"))
+        Items.AddRange(ListCategory(Path, "organizationalUnit"))
 
         Items.Sort(AddressOf CompareItems)
 
@@ -34,15 +32,15 @@ Public Class Containers
         Return n1.Name.CompareTo(n2.Name)
     End Function
 
-    Private Function List2(ByVal objectCategory As String) As List(Of ContainersListItem)
-        Return List2(Nothing, objectCategory)
+    Private Function ListCategory(ByVal objectCategory As String) As List(Of ContainersListItem)
+        Return ListCategory(Nothing, objectCategory)
     End Function
 
     ''' <summary>
     ''' Returns the direct children of one category. Any exception returns the items collected
     ''' so far.
     ''' </summary>
-    Private Function List2(ByVal Path As String, ByVal objectCategory As String) As List(Of ContainersListItem)
+    Private Function ListCategory(ByVal Path As String, ByVal objectCategory As String) As List(Of ContainersListItem)
         Dim Items As New List(Of ContainersListItem)
         Try
 
@@ -57,13 +55,12 @@ Public Class Containers
             Searcher.Filter = "(objectCategory=" & objectCategory & ")"
             ' OneLevel returns direct children only, never deeper descendants.
             Searcher.SearchScope = SearchScope.OneLevel
-            Dim PropertySort As String = "CN"
-            Searcher.Sort = New SortOption(PropertySort, SortDirection.Ascending)
+            Searcher.Sort = New SortOption("CN", SortDirection.Ascending)
 
             For Each ADObject As SearchResult In Searcher.FindAll
                 Dim Item As New ContainersListItem
                 Item.Guid = ADObject.GetDirectoryEntry.Guid.ToString
-                Item.Path = ADObject.GetDirectoryEntry.Path.ToString
+                Item.Path = ADObject.GetDirectoryEntry.Path
                 ' Type holds the category exactly as passed, for example "organizationalUnit".
                 Item.Type = objectCategory
                 ' Organisational units are named by their OU attribute, and the other
@@ -101,7 +98,7 @@ Public Class ContainersListItem
     Private m_Guid As String
 
     ''' <summary>
-    ''' When ADT fills this item, Name comes from CN even for organisational units, while List2
+    ''' When ADT fills this item, Name comes from CN even for organisational units, while ListCategory
     ''' reads OU for those.
     ''' </summary>
     <ADAttribute("CN")> _
@@ -116,7 +113,7 @@ Public Class ContainersListItem
     Private m_Name As String
 
     ''' <summary>
-    ''' Untagged, so ADT leaves it empty, and only List2 sets it.
+    ''' Untagged, so ADT leaves it empty, and only ListCategory sets it.
     ''' </summary>
     Public Property Type() As String
         Get

@@ -2,8 +2,7 @@ Imports System.DirectoryServices
 
 Public Class ADT(Of T As New)
     Private Shared Function Settings() As SettingItems
-        Dim mgr As New Configuration
-        Return mgr.Load()
+        Return New Configuration().Load()
     End Function
     ''' <summary>
     ''' Shorthand for List with a subtree search, so objects below every level of the root are
@@ -51,21 +50,20 @@ Public Class ADT(Of T As New)
             Searcher.Sort = New SortOption(PropertySort, SortDirection.Ascending)
 
             For Each ADObject As SearchResult In Searcher.FindAll
-                Dim Item As T = CType(Activator.CreateInstance(Of T)(), T)
-                Dim objectAtributes As System.Type = Item.GetType()
+                Dim Item As T = Activator.CreateInstance(Of T)()
 
                 ' Lets pending window messages run so the form stays responsive while results
                 ' are read.
                 Application.DoEvents()
-                For Each ADAProperty As System.Reflection.PropertyInfo In objectAtributes.GetProperties
+                For Each ADAProperty As System.Reflection.PropertyInfo In Item.GetType().GetProperties
                     Application.DoEvents()
                     Dim ADAttributeName As String = String.Empty
-                    For Each App As Object In [Attribute].GetCustomAttributes(ADAProperty)
+                    For Each Tag As Object In [Attribute].GetCustomAttributes(ADAProperty)
                         Application.DoEvents()
                         ' Matches on the full type name, so only SeltaZo.ADAttribute counts,
                         ' and the first such tag on a property wins.
-                        If App.GetType.ToString = "SeltaZo.ADAttribute" Then
-                            ADAttributeName = App.Name
+                        If Tag.GetType.ToString = "SeltaZo.ADAttribute" Then
+                            ADAttributeName = Tag.Name
                             Exit For
                         End If
                     Next
@@ -78,7 +76,7 @@ Public Class ADT(Of T As New)
                         Case "guid"
                             ADAProperty.SetValue(Item, ADObject.GetDirectoryEntry.Guid.ToString, Nothing)
                         Case "path"
-                            ADAProperty.SetValue(Item, ADObject.GetDirectoryEntry.Path.ToString, Nothing)
+                            ADAProperty.SetValue(Item, ADObject.GetDirectoryEntry.Path, Nothing)
                         Case Else
                             Dim PropertyValue As Object = AD.GetProperty(ADObject, ADAttributeName)
                             ' A single string for a List(Of String) property is wrapped, as in GetProperties.
@@ -114,16 +112,15 @@ Public Class ADT(Of T As New)
             Searcher.SearchScope = SearchScope.Subtree
             Searcher.Sort = New SortOption(PropertySort, SortDirection.Ascending)
             For Each ADObject As SearchResult In Searcher.FindAll
-                Dim Item As T = CType(Activator.CreateInstance(Of T)(), T)
-                Dim objectAtributes As System.Type = Item.GetType()
+                Dim Item As T = Activator.CreateInstance(Of T)()
                 Application.DoEvents()
-                For Each ADAProperty As System.Reflection.PropertyInfo In objectAtributes.GetProperties
+                For Each ADAProperty As System.Reflection.PropertyInfo In Item.GetType().GetProperties
                     Application.DoEvents()
                     Dim ADAttributeName As String = String.Empty
-                    For Each App As Object In [Attribute].GetCustomAttributes(ADAProperty)
+                    For Each Tag As Object In [Attribute].GetCustomAttributes(ADAProperty)
                         Application.DoEvents()
-                        If App.GetType.ToString = "SeltaZo.ADAttribute" Then
-                            ADAttributeName = App.Name
+                        If Tag.GetType.ToString = "SeltaZo.ADAttribute" Then
+                            ADAttributeName = Tag.Name
                             Exit For
                         End If
                     Next
@@ -134,7 +131,7 @@ Public Class ADT(Of T As New)
                         Case "guid"
                             ADAProperty.SetValue(Item, ADObject.GetDirectoryEntry.Guid.ToString, Nothing)
                         Case "path"
-                            ADAProperty.SetValue(Item, ADObject.GetDirectoryEntry.Path.ToString, Nothing)
+                            ADAProperty.SetValue(Item, ADObject.GetDirectoryEntry.Path, Nothing)
                         Case Else
                             Dim PropertyValue As Object = AD.GetProperty(ADObject, ADAttributeName)
                             ' A single string for a List(Of String) property is wrapped, as in GetProperties.
@@ -158,15 +155,14 @@ Public Class ADT(Of T As New)
     ''' </summary>
     Public Shared Function GetProperties(ByVal Guid As String) As T
         Dim strPath As String = AD.ConvertGuidToPath(Guid)
-        Dim Item As T = CType(Activator.CreateInstance(Of T)(), T)
-        Dim objectAtributes As System.Type = Item.GetType()
-        For Each ADAProperty As System.Reflection.PropertyInfo In objectAtributes.GetProperties
+        Dim Item As T = Activator.CreateInstance(Of T)()
+        For Each ADAProperty As System.Reflection.PropertyInfo In Item.GetType().GetProperties
             Application.DoEvents()
             Dim ADAttributeName As String = String.Empty
-            For Each App As Object In [Attribute].GetCustomAttributes(ADAProperty)
+            For Each Tag As Object In [Attribute].GetCustomAttributes(ADAProperty)
                 Application.DoEvents()
-                If App.GetType.ToString = "SeltaZo.ADAttribute" Then
-                    ADAttributeName = App.Name
+                If Tag.GetType.ToString = "SeltaZo.ADAttribute" Then
+                    ADAttributeName = Tag.Name
                     Exit For
                 End If
             Next
@@ -178,7 +174,7 @@ Public Class ADT(Of T As New)
                         ' reusing one.
                         ADAProperty.SetValue(Item, AD.GetDirectoryEntry(strPath).Guid.ToString, Nothing)
                     Case "path"
-                        ADAProperty.SetValue(Item, AD.GetDirectoryEntry(strPath).Path.ToString, Nothing)
+                        ADAProperty.SetValue(Item, AD.GetDirectoryEntry(strPath).Path, Nothing)
                     Case Else
                         Dim value As Object = AD.GetProperty(AD.GetDirectoryEntry(strPath), ADAttributeName)
                         ' A List(Of String) property may receive a single string. It is
@@ -244,16 +240,15 @@ Public Class ADT(Of T As New)
             Searcher.SearchScope = SearchScope.Subtree
             Searcher.Sort = New SortOption("CN", SortDirection.Ascending)
             For Each ADObject As SearchResult In Searcher.FindAll
-                Dim Item As T = CType(Activator.CreateInstance(Of T)(), T)
-                Dim objectAtributes As System.Type = Item.GetType()
+                Dim Item As T = Activator.CreateInstance(Of T)()
                 Application.DoEvents()
-                For Each ADAProperty As System.Reflection.PropertyInfo In objectAtributes.GetProperties
+                For Each ADAProperty As System.Reflection.PropertyInfo In Item.GetType().GetProperties
                     Application.DoEvents()
                     Dim ADAttributeName As String = String.Empty
-                    For Each App As Object In [Attribute].GetCustomAttributes(ADAProperty)
+                    For Each Tag As Object In [Attribute].GetCustomAttributes(ADAProperty)
                         Application.DoEvents()
-                        If App.GetType.ToString = "SeltaZo.ADAttribute" Then
-                            ADAttributeName = App.Name
+                        If Tag.GetType.ToString = "SeltaZo.ADAttribute" Then
+                            ADAttributeName = Tag.Name
                             Exit For
                         End If
                     Next
@@ -264,7 +259,7 @@ Public Class ADT(Of T As New)
                         Case "guid"
                             ADAProperty.SetValue(Item, ADObject.GetDirectoryEntry.Guid.ToString, Nothing)
                         Case "path"
-                            ADAProperty.SetValue(Item, ADObject.GetDirectoryEntry.Path.ToString, Nothing)
+                            ADAProperty.SetValue(Item, ADObject.GetDirectoryEntry.Path, Nothing)
                         Case Else
                             Dim PropertyValue As Object = AD.GetProperty(ADObject, ADAttributeName)
                             ' A single string for a List(Of String) property is wrapped, as in GetProperties.

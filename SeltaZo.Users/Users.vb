@@ -26,46 +26,40 @@ Public Class Users
         Return ADT(Of UsersListItem).ListAll("user", "person", "CN")
     End Function
     Public Function ListByManager(ByVal Manager As String) As List(Of UsersListItem)
-        Dim v As String = String.Empty
+        Dim Filter As String
         ' An empty manager selects users whose manager attribute is not set at all.
         If Manager = "" Then
-            v = "(&(objectCategory=user)(objectClass=user)(!(manager=*)))"
+            Filter = "(&(objectCategory=user)(objectClass=user)(!(manager=*)))"
         Else
-            v = "(&(objectCategory=user)(objectClass=user)(manager=" & EscapeLdapFilter(Manager.Replace("LDAP://", "")) & "))"
+            Filter = "(&(objectCategory=user)(objectClass=user)(manager=" & EscapeLdapFilter(Manager.Replace("LDAP://", "")) & "))"
         End If
-        Return ADT(Of UsersListItem).List(v, "CN")
+        Return ADT(Of UsersListItem).List(Filter, "CN")
     End Function
 
     Public Function List(ByVal Value As String, ByVal Sort As String) As List(Of UsersListItem)
-        Dim l As New List(Of UsersListItem)
-        l = ADT(Of UsersListItem).List(Value, Sort)
-        Dim u As UsersListItem
-        For i As Integer = 0 To l.Count - 1
-            u = New UsersListItem
-            u = l(i)
+        Dim Items As List(Of UsersListItem) = ADT(Of UsersListItem).List(Value, Sort)
+        For Each Item As UsersListItem In Items
             ' ADT fills only attribute-mapped properties, so the flag settings are built here from
             ' the raw integer.
-            u.UserAccount = GetUserAccountControl(u.UserAccountInt)
-            l(i) = u
+            Item.UserAccount = GetUserAccountControl(Item.UserAccountInt)
         Next
-        Return l
+        Return Items
     End Function
 
     Public Function Detail(ByVal Guid As String) As UserProperties
-        Dim p As UserProperties = ADT(Of UserProperties).GetProperties(Guid)
+        Dim User As UserProperties = ADT(Of UserProperties).GetProperties(Guid)
         ' The primary group is resolved separately from the PrimaryGroupID token.
-        p.PrimaryGroupPath = AD.GetGroupPathByPrimaryGroupToken(p.PrimaryGroupID)
-        p.UserAccount = GetUserAccountControl(p.UserAccountInt)
-        Return p
+        User.PrimaryGroupPath = AD.GetGroupPathByPrimaryGroupToken(User.PrimaryGroupID)
+        User.UserAccount = GetUserAccountControl(User.UserAccountInt)
+        Return User
     End Function
     Public Sub Delete(ByVal Guid As String)
         AD.Delete(Guid)
     End Sub
     Public Sub Edit(ByVal Guid As String, ByVal user As UserProperties)
-        Dim u As New UserProperties
-        ' Read before any write so that u.MemberOf holds the memberships as they were, for the
+        ' Read before any write so that Current.MemberOf holds the memberships as they were, for the
         ' comparison below.
-        u = Detail(Guid)
+        Dim Current As UserProperties = Detail(Guid)
 
         AD.InvokeSet(Guid, "displayName", user.DisplayName)
         AD.InvokeSet(Guid, "description", user.Description)
@@ -117,12 +111,12 @@ Public Class Users
             Dim l As New List(Of Members)
             ' Every current membership starts out marked for removal. The loop below clears the
             ' mark for each group the caller still wants.
-            If Not IsNothing(u.MemberOf) Then
-                For i As Integer = 0 To u.MemberOf.Count - 1
+            If Not IsNothing(Current.MemberOf) Then
+                For i As Integer = 0 To Current.MemberOf.Count - 1
                     m = New Members
                     m.IsNew = False
                     m.IsDeleted = True
-                    m.Path = u.MemberOf(i)
+                    m.Path = Current.MemberOf(i)
                     l.Add(m)
                 Next
             End If
@@ -171,20 +165,20 @@ Public Class Users
         Try
             ' An account name is unique among all objects, groups included, so any class counts.
             If Not AD.IsExists(User.AccountName, "*", "samAccountName") Then
-                Dim sPath As String = AD.CreateObject(Path, User.Name, "user")
-                AD.InvokeSet(sPath, "samAccountName", User.AccountName)
+                Dim Guid As String = AD.CreateObject(Path, User.Name, "user")
+                AD.InvokeSet(Guid, "samAccountName", User.AccountName)
                 Try
                     ' The password is set before userAccountControl is written. If SetPassword
                     ' throws, the new object is deleted and PasswordBad is returned.
-                    AD.Invoke(sPath, "SetPassword", UserPassword)
+                    AD.Invoke(Guid, "SetPassword", UserPassword)
                 Catch
-                    Me.Delete(sPath)
+                    Me.Delete(Guid)
                     Return Users.CreateUserErrors.PasswordBad
                 End Try
-                AD.InvokeSet(sPath, "displayName", User.DisplayName)
-                AD.InvokeSet(sPath, "userAccountControl", Me.SetUserAccountControl(User.UserAccount))
+                AD.InvokeSet(Guid, "displayName", User.DisplayName)
+                AD.InvokeSet(Guid, "userAccountControl", Me.SetUserAccountControl(User.UserAccount))
                 If User.UserMustChangePasswordAtNextLogon Then
-                    AD.InvokeSet(sPath, "pwdLastSet", 0)
+                    AD.InvokeSet(Guid, "pwdLastSet", 0)
                 End If
             Else
                 Return Users.CreateUserErrors.UserExists
